@@ -985,8 +985,9 @@ Public Class Form1
 
             Dim beforeCount As Integer = ActiveDownloads.Count
             StartCloudMapDownload(item, lvItem, "Airphoto", CloudAirPhotoTypeName, cbAllRoot.SelectedItem.ToString & "Renvaria\LandMap\" & item.CityName & "\" & item.TownName & "\AirPhoto\", CloudAirPhotoColumnIndex)
+            Dim started As Boolean = ActiveDownloads.Count > beforeCount
             Application.DoEvents()
-            If ActiveDownloads.Count > beforeCount Then Return
+            If started Then Return
             AirPhotoNotDownloadedCount += 1
         End While
 
@@ -1065,8 +1066,9 @@ Public Class Form1
 
             Dim beforeCount As Integer = ActiveDownloads.Count
             StartCloudMapDownload(item, lvItem, "landmaps", CloudLandTypeName, cbAllRoot.SelectedItem.ToString & "Renvaria\LandMap\" & item.CityName & "\" & item.TownName & "\", CloudLandColumnIndex)
+            Dim started As Boolean = ActiveDownloads.Count > beforeCount
             Application.DoEvents()
-            If ActiveDownloads.Count > beforeCount Then Return
+            If started Then Return
             LandNotDownloadedCount += 1
         End While
 
