@@ -101,15 +101,17 @@ Friend Class Harness
         Form.Button1.PerformClick()
     End Sub
 
+    Private Function TownItem(town As String) As ListViewItem
+        Return Form.ListView1.Items.Cast(Of ListViewItem).First(Function(i) i.Text = City & "-" & town)
+    End Function
+
     Public Function Row(town As String) As String()
-        Dim lvItem As ListViewItem = Form.ListView1.Items.Cast(Of ListViewItem).First(Function(i) i.Text = City & "-" & town)
-        Return lvItem.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
+        Return TownItem(town).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
     End Function
 
     ' Raises ListView1's own mouse-down in the middle of a town's cell, then pumps until no download runs.
     Public Sub ClickCell(town As String, column As Integer)
-        Dim lvItem As ListViewItem = Form.ListView1.Items.Cast(Of ListViewItem).First(Function(i) i.Text = City & "-" & town)
-        Dim bounds As Rectangle = lvItem.SubItems(column).Bounds
+        Dim bounds As Rectangle = TownItem(town).SubItems(column).Bounds
         Raise("OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2, 0))
         PumpUntilIdle()
     End Sub
