@@ -42,9 +42,15 @@ Module MapService
             End If
         Catch ex As Exception
             Console.WriteLine(ex.ToString())
-            context.Response.StatusCode = 500
+            Try
+                context.Response.StatusCode = 500
+            Catch answerBegun As InvalidOperationException
+            End Try
         Finally
-            context.Response.Close()
+            Try
+                context.Response.Close()
+            Catch clientHungUp As Exception
+            End Try
         End Try
     End Sub
 
