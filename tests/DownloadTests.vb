@@ -100,6 +100,42 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub Cancel_SecondClickStopsTheTownOrTheRunAndTheServiceGoesOnServing()
+        Using h As New Harness()
+            Dim zipPath As String = Path.Combine(h.DataFolder, "Airphoto", Harness.Version, Harness.City & "-甲鎮.zip")
+            Directory.CreateDirectory(Path.GetDirectoryName(zipPath))
+            Dim image(32 * 1024 * 1024 - 1) As Byte
+            Call New Random(1).NextBytes(image)
+            Using archive As ZipArchive = ZipFile.Open(zipPath, ZipArchiveMode.Create), entry As Stream = archive.CreateEntry("ortho.tif", CompressionLevel.NoCompression).Open()
+                entry.Write(image, 0, image.Length)
+            End Using
+            h.ServeZip("Airphoto", "乙鄉", "2026-03-01", "b.tif")
+            Dim airPhotoDir As String = Harness.TownDir("甲鎮") & "AirPhoto/"
+            Harness.WriteLocal(airPhotoDir & "version.txt", "2020-01-01")
+            SignedIn(h, "甲鎮", "乙鄉")
+
+            h.ClickCell("甲鎮", AirPhotoColumn, False)
+            h.ClickCell("甲鎮", AirPhotoColumn)
+            Assert.Equal("已取消", h.Row("甲鎮")(2))
+            Assert.Equal("航照(新)", h.Row("甲鎮")(AirPhotoColumn))
+            Assert.False(File.Exists(airPhotoDir & "ortho.tif"))
+            Assert.Equal("2020-01-01", File.ReadAllText(airPhotoDir & "version.txt"))
+
+            h.ClickHeader(AirPhotoColumn, False)
+            h.ClickHeader(AirPhotoColumn, False)
+            h.PumpUntilIdle()
+            Assert.False(Directory.Exists(Harness.TownDir("乙鄉")))
+            Assert.False(File.Exists(airPhotoDir & "ortho.tif"))
+            Assert.Empty(h.Dialogs)
+
+            h.ClickCell("甲鎮", AirPhotoColumn)
+            Assert.Equal("航照(ok)", h.Row("甲鎮")(AirPhotoColumn))
+            Assert.Equal("完成", h.Row("甲鎮")(2))
+            Assert.True(File.Exists(airPhotoDir & "ortho.tif"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Download_RefusesUnsafeZipPathsAndFilesThatAreNoZip()
         Using h As New Harness()
             h.ServeZip("landmaps", "甲鎮", "2026-03-01", "../escape.shp")

@@ -109,17 +109,18 @@ Friend Class Harness
         Return TownItem(town).SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text).ToArray()
     End Function
 
-    ' Raises ListView1's own mouse-down in the middle of a town's cell, then pumps until no download runs.
-    Public Sub ClickCell(town As String, column As Integer)
+    ' Raises ListView1's own mouse-down in the middle of a town's cell, then (unless told not to) pumps until no download runs.
+    Public Sub ClickCell(town As String, column As Integer, Optional thenPump As Boolean = True)
         Dim bounds As Rectangle = TownItem(town).SubItems(column).Bounds
         Raise("OnMouseDown", New MouseEventArgs(MouseButtons.Left, 1, bounds.X + bounds.Width \ 2, bounds.Y + bounds.Height \ 2, 0))
-        PumpUntilIdle()
+        If thenPump Then PumpUntilIdle()
     End Sub
 
-    ' Raises ListView1's own column click on a header, then pumps until its summary dialog has been shown.
-    Public Sub ClickHeader(column As Integer)
+    ' Raises ListView1's own column click on a header, then (unless told not to) pumps until its summary dialog has been shown.
+    Public Sub ClickHeader(column As Integer, Optional thenPump As Boolean = True)
         Dim before As Integer = Dialogs.Count
         Raise("OnColumnClick", New ColumnClickEventArgs(column))
+        If Not thenPump Then Return
         Pump(Function() Dialogs.Skip(before).Any(Function(d) d.Contains("已完成")))
         PumpUntilIdle()
     End Sub
@@ -174,6 +175,8 @@ Friend Class Harness
         Next
         StopStandIn()
         Directory.Delete(DataFolder, True)
+        ' Form1 leaves each downloaded zip in its temp folder.
+        If Directory.Exists(Path.Combine(Path.GetTempPath(), "PadGISMapUpdate")) Then Directory.Delete(Path.Combine(Path.GetTempPath(), "PadGISMapUpdate"), True)
         If MadeDir IsNot Nothing AndAlso Directory.Exists(MadeDir) Then Directory.Delete(MadeDir, True)
         If File.Exists(RememberFile) Then File.Delete(RememberFile)
         If SavedRemember IsNot Nothing Then File.WriteAllBytes(RememberFile, SavedRemember)
