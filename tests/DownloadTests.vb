@@ -102,8 +102,7 @@ Public Class DownloadTests
     <Fact>
     Public Sub Cancel_SecondClickStopsTheTownOrTheRunAndTheServiceGoesOnServing()
         Using h As New Harness()
-            Dim zipPath As String = Path.Combine(h.DataFolder, "Airphoto", Harness.Version, Harness.City & "-甲鎮.zip")
-            Directory.CreateDirectory(Path.GetDirectoryName(zipPath))
+            Dim zipPath As String = h.ServedZipPath("Airphoto", "甲鎮")
             Dim image(32 * 1024 * 1024 - 1) As Byte
             Call New Random(1).NextBytes(image)
             Using archive As ZipArchive = ZipFile.Open(zipPath, ZipArchiveMode.Create), entry As Stream = archive.CreateEntry("ortho.tif", CompressionLevel.NoCompression).Open()
@@ -139,8 +138,7 @@ Public Class DownloadTests
     Public Sub Download_RefusesUnsafeZipPathsAndFilesThatAreNoZip()
         Using h As New Harness()
             h.ServeZip("landmaps", "甲鎮", "2026-03-01", "../escape.shp")
-            Dim notZip As String = Path.Combine(h.DataFolder, "landmaps", Harness.Version, Harness.City & "-乙鄉.zip")
-            File.WriteAllText(notZip, "this is no zip")
+            File.WriteAllText(h.ServedZipPath("landmaps", "乙鄉"), "this is no zip")
             SignedIn(h, "甲鎮", "乙鄉")
 
             h.ClickCell("甲鎮", LandColumn)

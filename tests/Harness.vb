@@ -72,10 +72,16 @@ Friend Class Harness
         StandIn.WaitForExit()
     End Sub
 
-    ' A map zip on the server at <remoteFolder>/<version>/<City-Town>.zip, last modified on lastModified.
-    Public Sub ServeZip(remoteFolder As String, town As String, lastModified As String, ParamArray entryNames As String())
+    ' Where the server keeps a town's map zip: <remoteFolder>/<version>/<City-Town>.zip, its folder made.
+    Public Function ServedZipPath(remoteFolder As String, town As String) As String
         Dim zipPath As String = Path.Combine(DataFolder, remoteFolder, Version, City & "-" & town & ".zip")
         Directory.CreateDirectory(Path.GetDirectoryName(zipPath))
+        Return zipPath
+    End Function
+
+    ' A map zip on the server, last modified on lastModified.
+    Public Sub ServeZip(remoteFolder As String, town As String, lastModified As String, ParamArray entryNames As String())
+        Dim zipPath As String = ServedZipPath(remoteFolder, town)
         Using archive As ZipArchive = ZipFile.Open(zipPath, ZipArchiveMode.Create)
             For Each name As String In entryNames
                 Using writer As New StreamWriter(archive.CreateEntry(name).Open())
@@ -176,7 +182,8 @@ Friend Class Harness
         StopStandIn()
         Directory.Delete(DataFolder, True)
         ' Form1 leaves each downloaded zip in its temp folder.
-        If Directory.Exists(Path.Combine(Path.GetTempPath(), "PadGISMapUpdate")) Then Directory.Delete(Path.Combine(Path.GetTempPath(), "PadGISMapUpdate"), True)
+        Dim downloadTemp As String = Path.Combine(Path.GetTempPath(), "PadGISMapUpdate")
+        If Directory.Exists(downloadTemp) Then Directory.Delete(downloadTemp, True)
         If MadeDir IsNot Nothing AndAlso Directory.Exists(MadeDir) Then Directory.Delete(MadeDir, True)
         If File.Exists(RememberFile) Then File.Delete(RememberFile)
         If SavedRemember IsNot Nothing Then File.WriteAllBytes(RememberFile, SavedRemember)
