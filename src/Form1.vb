@@ -1434,7 +1434,6 @@ Public Class Form1
 
         Dim extractLock As Object = GetExtractLock(targetDir)
         SyncLock extractLock
-            DeleteExistingMapFiles(targetDir)
             ExtractZipByDotNet(zipPath, targetDir)
         End SyncLock
     End Sub
@@ -1462,6 +1461,11 @@ Public Class Form1
         Try
             Dim targetRoot As String = System.IO.Path.GetFullPath(targetDir)
             Using archive As Compression.ZipArchive = Compression.ZipFile.OpenRead(zipPath)
+                ' The old map files go only once the archive has opened and each entry's path is safe.
+                For Each entry In archive.Entries
+                    If Not String.IsNullOrEmpty(entry.Name) Then GetSafeZipRelativePath(entry.FullName)
+                Next
+                DeleteExistingMapFiles(targetDir)
                 For Each entry In archive.Entries
                     If String.IsNullOrEmpty(entry.Name) Then Continue For
 

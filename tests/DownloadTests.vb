@@ -135,10 +135,13 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
-    Public Sub Download_RefusesUnsafeZipPathsAndFilesThatAreNoZip()
+    Public Sub Download_RefusesUnsafeZipPathsAndFilesThatAreNoZipAndKeepsTheOldMaps()
         Using h As New Harness()
             h.ServeZip("landmaps", "甲鎮", "2026-03-01", "../escape.shp")
             File.WriteAllText(h.ServedZipPath("landmaps", "乙鄉"), "this is no zip")
+            For Each town As String In {"甲鎮", "乙鄉"}
+                Harness.WriteLocal(Harness.TownDir(town) & "old.dbf", "old")
+            Next
             SignedIn(h, "甲鎮", "乙鄉")
 
             h.ClickCell("甲鎮", LandColumn)
@@ -151,6 +154,9 @@ Public Class DownloadTests
             Assert.Contains("解壓縮或寫入失敗", h.Dialogs.Last())
             Assert.Equal("解壓失敗", h.Row("乙鄉")(2))
             Assert.Equal("地籍(新)", h.Row("乙鄉")(LandColumn))
+            For Each town As String In {"甲鎮", "乙鄉"}
+                Assert.Equal("old", File.ReadAllText(Harness.TownDir(town) & "old.dbf"))
+            Next
         End Using
     End Sub
 End Class
