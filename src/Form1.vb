@@ -692,7 +692,16 @@ Public Class Form1
                 Return
             End If
 
-            Dim lines As String() = System.IO.File.ReadAllLines(filePath, Encoding.UTF8)
+            Dim data As Byte() = System.IO.File.ReadAllBytes(filePath)
+            Try
+                data = System.Security.Cryptography.ProtectedData.Unprotect(data, Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)
+            Catch ex As System.Security.Cryptography.CryptographicException
+                ' A file kept by an earlier version holds the plain lines; the next sign-in protects it.
+            End Try
+            Dim lines As String()
+            Using reader As New System.IO.StreamReader(New System.IO.MemoryStream(data), Encoding.UTF8)
+                lines = reader.ReadToEnd().Split({vbCrLf, vbLf}, StringSplitOptions.None)
+            End Using
             If lines.Length >= 1 Then TextBox1.Text = lines(0)
             If lines.Length >= 2 Then TextBox2.Text = lines(1)
             chkRememberAccount.Checked = True
@@ -714,7 +723,8 @@ Public Class Form1
             End If
 
             Dim lines As String() = {TextBox1.Text.Trim(), TextBox2.Text.Trim()}
-            System.IO.File.WriteAllLines(filePath, lines, Encoding.UTF8)
+            Dim data As Byte() = Encoding.UTF8.GetBytes(String.Join(vbCrLf, lines))
+            System.IO.File.WriteAllBytes(filePath, System.Security.Cryptography.ProtectedData.Protect(data, Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
         Catch ex As Exception
             MsgBox("帳號及密碼儲存失敗：" & ex.Message, vbOKOnly, "提醒")
         End Try

@@ -71,7 +71,7 @@ Public Class CloudAccountTests
             h.ShowForm()
             h.Form.chkRememberAccount.Checked = True
             h.SignIn("demo", "pw")
-            Assert.Equal({"demo", "pw"}, File.ReadAllLines(Harness.RememberFile))
+            Assert.DoesNotContain("demo", File.ReadAllText(Harness.RememberFile))
             h.Form.Close()
 
             Dim again As Form1 = h.ShowForm()
@@ -83,6 +83,12 @@ Public Class CloudAccountTests
             Assert.False(File.Exists(Harness.RememberFile))
             Assert.Equal("", again.TextBox1.Text)
             Assert.Equal("", again.TextBox2.Text)
+            again.Close()
+
+            ' A file kept in plain lines by an earlier version is still read back.
+            File.WriteAllLines(Harness.RememberFile, {"demo", "pw"}, Text.Encoding.UTF8)
+            Dim earlier As Form1 = h.ShowForm()
+            Assert.Equal({"demo", "pw"}, {earlier.TextBox1.Text, earlier.TextBox2.Text})
         End Using
     End Sub
 End Class
