@@ -115,6 +115,7 @@ Public Class Form1
 
         appPath = Process.GetCurrentProcess.MainModule.FileName
         dirName_source = System.IO.Path.GetPathRoot(appPath) ' 設定為地圖資料來源目錄 (磁片機代號）
+        If cbSourceRoot.SelectedItem IsNot Nothing Then dirName_source = cbSourceRoot.SelectedItem.ToString() ' 已選取的來源磁碟優先
 
         If rbUpdateByDisk.Checked Then
             SelectDiskTargetRoot()
@@ -302,6 +303,7 @@ Public Class Form1
                     SourceMapPath = dirName_source & "Renvaria\LandMap\" & cbCity.SelectedItem.ToString & "\" & TownStr & "\"
                     SourceAirPhotoPath = dirName_source & "Renvaria\LandMap\" & cbCity.SelectedItem.ToString & "\" & TownStr & "\AirPhoto\"
                     SourceOtherMapPath = dirName_source & "Renvaria\LandMap\" & cbCity.SelectedItem.ToString & "\" & TownStr & "\OtherMap\"
+                    If Not Directory.Exists(SourceMapPath) Then Continue For ' 來源磁碟沒有此鄉鎮市
 
                     If chkLandMap.Checked = True Then
                         If Directory.Exists(CityMapPath) = False Then
@@ -442,7 +444,11 @@ Public Class Form1
                 Label4.Text = "更新完畢!"
             End If
         End If
-        MsgBox("資料更新完成", vbOKOnly, "更新完畢!")
+        If chkOK Then
+            MsgBox("資料更新完成", vbOKOnly, "更新完畢!")
+        Else
+            MsgBox("資料來源目錄中找不到圖資,未更新任何資料", vbOKOnly, "錯誤")
+        End If
 
     End Sub
 
