@@ -26,15 +26,18 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub SetFontSize_ShrinksLargeFontsAndDescendsOnlyIntoShrunkControls()
+    Public Sub SetFontSize_ShrinksLargeFontsOnceKeepingTheirStyleAndDescendsOnlyIntoShrunkControls()
         Dim root As New Panel()
         Dim large As New Panel With {.Font = New Font(FontFamily.GenericSansSerif, 12)}
         Dim largeChild As New Label With {.Font = New Font(FontFamily.GenericSansSerif, 12)}
         Dim small As New Panel With {.Font = New Font(FontFamily.GenericSansSerif, 9)}
         Dim smallChild As New Label With {.Font = New Font(FontFamily.GenericSansSerif, 12)}
+        Dim bold As New Panel With {.Font = New Font(FontFamily.GenericSansSerif, 14, FontStyle.Bold)}
+        Dim boldChild As New Label()
         large.Controls.Add(largeChild)
         small.Controls.Add(smallChild)
-        root.Controls.AddRange({large, small})
+        bold.Controls.Add(boldChild)
+        root.Controls.AddRange({large, small, bold})
 
         Module1.SetFontSize(root)
 
@@ -42,5 +45,9 @@ Public Class StartTests
         Assert.Equal(9.6F, largeChild.Font.Size, 3)
         Assert.Equal(9.0F, small.Font.Size, 3)
         Assert.Equal(12.0F, smallChild.Font.Size, 3)
+        ' Bold stays; a child that inherits its parent's 14pt is shrunk once, not again through the parent.
+        Assert.True(bold.Font.Bold)
+        Assert.Equal(11.2F, bold.Font.Size, 3)
+        Assert.Equal(11.2F, boldChild.Font.Size, 3)
     End Sub
 End Class
