@@ -1276,6 +1276,7 @@ Public Class Form1
             UpdateCloudItemStatus(item)
             MsgBox("解壓縮或寫入失敗：" & ex.Message, vbOKOnly, "錯誤")
         End Try
+        DeleteFile(zipPath)
 
         If IsProcessingAllAirPhotoDownloads AndAlso typeName = CloudAirPhotoTypeName Then
             If installCompleted Then
@@ -1760,9 +1761,8 @@ Public Class Form1
     Private Function ShowLandMapLatestDownloadConfirm(mapDisplayName As String) As DialogResult
         Const messageText As String = "您電腦中的「{0}」地籍圖資已經是最新版(與雲端圖資版本相同),是否要繼續下載?"
         Dim content As String = String.Format(messageText, mapDisplayName)
-        Dim messageFont As New Font("微軟正黑體", 10.8!, FontStyle.Regular, GraphicsUnit.Point)
 
-        Using dialog As New Form()
+        Using messageFont As New Font("微軟正黑體", 10.8!, FontStyle.Regular, GraphicsUnit.Point), dialog As New Form()
             dialog.Text = "提醒"
             dialog.FormBorderStyle = FormBorderStyle.FixedDialog
             dialog.StartPosition = FormStartPosition.CenterParent
@@ -1827,8 +1827,7 @@ Public Class Form1
     End Function
 
     Private Sub ShowVerifyResultMessage(message As String)
-        Dim messageFont As New Font("微軟正黑體", 12.0!, FontStyle.Regular, GraphicsUnit.Point)
-        Using dialog As New Form()
+        Using messageFont As New Font("微軟正黑體", 12.0!, FontStyle.Regular, GraphicsUnit.Point), dialog As New Form()
             dialog.Text = "驗證結果"
             dialog.FormBorderStyle = FormBorderStyle.FixedDialog
             dialog.StartPosition = FormStartPosition.CenterParent

@@ -181,7 +181,7 @@ Friend Class Harness
         Next
         StopStandIn()
         Directory.Delete(DataFolder, True)
-        ' Form1 leaves each downloaded zip in its temp folder.
+        ' Form1 leaves a cancelled or failed download's zip in its temp folder.
         Dim downloadTemp As String = Path.Combine(Path.GetTempPath(), "PadGISMapUpdate")
         If Directory.Exists(downloadTemp) Then Directory.Delete(downloadTemp, True)
         If MadeDir IsNot Nothing AndAlso Directory.Exists(MadeDir) Then Directory.Delete(MadeDir, True)
