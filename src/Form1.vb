@@ -281,6 +281,7 @@ Public Class Form1
         If chkLandMap.Checked = False And chkOtherMap.Checked = False And chkAirPhoto.Checked = False Then chkOK = False
 
         If Not System.IO.Directory.Exists(dirName_source & "Renvaria\LandMap\") Then chkOK = False
+        If cbTown.SelectedItem IsNot Nothing AndAlso Not System.IO.Directory.Exists(dirName_source & "Renvaria\LandMap\" & cbCity.SelectedItem.ToString & "\" & cbTown.SelectedItem.ToString & "\") Then chkOK = False ' 來源磁碟沒有此鄉鎮市
 
         Dim CopyAllCity As Boolean = False
 
@@ -325,7 +326,7 @@ Public Class Form1
                             If chkExit Then Exit Sub
                         Next
                     End If
-                    If chkAirPhoto.Checked = True Then
+                    If chkAirPhoto.Checked = True AndAlso Directory.Exists(SourceAirPhotoPath) AndAlso (chkCreateDir.Checked OrElse Directory.Exists(AirPhotoPath)) Then
                         If Directory.Exists(AirPhotoPath) = False Then
                             If chkCreateDir.Checked Then
                                 System.IO.Directory.CreateDirectory(AirPhotoPath)
@@ -346,7 +347,7 @@ Public Class Form1
                         Next
                     End If
 
-                    If chkOtherMap.Checked = True Then
+                    If chkOtherMap.Checked = True AndAlso Directory.Exists(SourceOtherMapPath) AndAlso (chkCreateDir.Checked OrElse Directory.Exists(OtherMapPath)) Then
                         If Directory.Exists(OtherMapPath) = False Then
                             If chkCreateDir.Checked Then
                                 System.IO.Directory.CreateDirectory(OtherMapPath)
@@ -401,7 +402,7 @@ Public Class Form1
                         If chkExit Then Exit Sub
                     Next
                 End If
-                If chkAirPhoto.Checked = True Then
+                If chkAirPhoto.Checked = True AndAlso Directory.Exists(SourceAirPhotoPath) AndAlso (chkCreateDir.Checked OrElse Directory.Exists(AirPhotoPath)) Then
                     If Directory.Exists(AirPhotoPath) = False Then
                         If chkCreateDir.Checked Then
                             System.IO.Directory.CreateDirectory(AirPhotoPath)
@@ -421,7 +422,7 @@ Public Class Form1
                         If chkExit Then Exit Sub
                     Next
                 End If
-                If chkOtherMap.Checked = True Then
+                If chkOtherMap.Checked = True AndAlso Directory.Exists(SourceOtherMapPath) AndAlso (chkCreateDir.Checked OrElse Directory.Exists(OtherMapPath)) Then
                     If Directory.Exists(OtherMapPath) = False Then
                         If chkCreateDir.Checked Then
                             System.IO.Directory.CreateDirectory(OtherMapPath)
