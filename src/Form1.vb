@@ -167,8 +167,6 @@ Public Class Form1
 
         TextBox2.PasswordChar = "*"
         SetupCloudListView()
-        RemoveHandler Button1.Click, AddressOf Button1_Click
-        AddHandler Button1.Click, AddressOf Button1_Click
         LoadRememberedAccount()
     End Sub
     Private Sub SetupCloudListView()
@@ -516,7 +514,6 @@ Public Class Form1
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         If chkExit = False Then
-            chkExit = True
             chkExit = True
         End If
         Me.Close()
