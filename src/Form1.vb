@@ -451,10 +451,10 @@ Public Class Form1
 
     End Sub
 
-    Private Sub CopyFile(ByVal Soure_Path As String, ByVal Update_Path As String)
+    Private Sub CopyFile(ByVal Source_Path As String, ByVal Update_Path As String)
 
-        If System.IO.File.Exists(Soure_Path) = True Then
-            System.IO.File.Copy(Soure_Path, Update_Path)
+        If System.IO.File.Exists(Source_Path) = True Then
+            System.IO.File.Copy(Source_Path, Update_Path)
             Dim fi As New System.IO.FileInfo(Update_Path)
             fi.Attributes = IO.FileAttributes.Normal
 
@@ -471,14 +471,14 @@ Public Class Form1
     End Sub
 
     Private Sub cbAllRoot_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cbAllRoot.SelectedIndexChanged
-        Dim renvariaCoutyPath As String
+        Dim renvariaCityPath As String
         cbCity.Items.Clear()
         UpdateTargetDiskLabel()
         If cbAllRoot.SelectedItem Is Nothing Then Exit Sub
-        renvariaCoutyPath = cbAllRoot.SelectedItem.ToString & "Renvaria\LandMap\"
-        If Not System.IO.Directory.Exists(renvariaCoutyPath) Then Exit Sub
-        Dim diskRenvariaCountry As String() = System.IO.Directory.GetDirectories(renvariaCoutyPath)
-        For Each fi As String In diskRenvariaCountry
+        renvariaCityPath = cbAllRoot.SelectedItem.ToString & "Renvaria\LandMap\"
+        If Not System.IO.Directory.Exists(renvariaCityPath) Then Exit Sub
+        Dim diskRenvariaCities As String() = System.IO.Directory.GetDirectories(renvariaCityPath)
+        For Each fi As String In diskRenvariaCities
             cbCity.Items.Add(System.IO.Path.GetFileNameWithoutExtension(fi))
         Next
         SafeSetComboBoxSelectedIndex(cbCity, 0)
@@ -493,8 +493,8 @@ Public Class Form1
             Dim CityName As String = cbCity.SelectedItem.ToString
             Dim renvariaTownPath As String = CityMapPath & CityName & "\"
             If Not System.IO.Directory.Exists(renvariaTownPath) Then Exit Sub
-            Dim disktownRenvariaCountry As String() = System.IO.Directory.GetDirectories(renvariaTownPath)
-            For Each fi As String In disktownRenvariaCountry
+            Dim diskRenvariaTowns As String() = System.IO.Directory.GetDirectories(renvariaTownPath)
+            For Each fi As String In diskRenvariaTowns
                 cbTown.Items.Add(System.IO.Path.GetFileNameWithoutExtension(fi))
             Next
         Else
@@ -505,8 +505,8 @@ Public Class Form1
             Dim CityName As String = cbCity.SelectedItem.ToString
             Dim renvariaTownPath As String = diskMapPath & CityName & "\"
             If Not System.IO.Directory.Exists(renvariaTownPath) Then Exit Sub
-            Dim disktownRenvariaCountry As String() = System.IO.Directory.GetDirectories(renvariaTownPath)
-            For Each fi As String In disktownRenvariaCountry
+            Dim diskRenvariaTowns As String() = System.IO.Directory.GetDirectories(renvariaTownPath)
+            For Each fi As String In diskRenvariaTowns
                 cbTown.Items.Add(System.IO.Path.GetFileNameWithoutExtension(fi))
             Next
         End If
@@ -527,8 +527,8 @@ Public Class Form1
             Dim CityMapPath As String
             CityMapPath = dirName_source & "Renvaria\LandMap\"
             If Not System.IO.Directory.Exists(CityMapPath) Then Exit Sub
-            Dim disktownRenvariaCity As String() = System.IO.Directory.GetDirectories(CityMapPath)
-            For Each fi As String In disktownRenvariaCity
+            Dim diskRenvariaCities As String() = System.IO.Directory.GetDirectories(CityMapPath)
+            For Each fi As String In diskRenvariaCities
                 cbCity.Items.Add(System.IO.Path.GetFileNameWithoutExtension(fi))
             Next
             SafeSetComboBoxSelectedIndex(cbCity, 0)
@@ -542,8 +542,8 @@ Public Class Form1
                 cbTown.Text = ""
                 Exit Sub
             End If
-            Dim disktownRenvariaCity As String() = System.IO.Directory.GetDirectories(diskMapPath)
-            For Each fi As String In disktownRenvariaCity
+            Dim diskRenvariaCities As String() = System.IO.Directory.GetDirectories(diskMapPath)
+            For Each fi As String In diskRenvariaCities
                 cbCity.Items.Add(System.IO.Path.GetFileNameWithoutExtension(fi))
             Next
             If cbCity.Items.Count > 0 Then
